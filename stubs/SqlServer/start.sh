@@ -1,10 +1,8 @@
 #!/usr/bin/env bash
 # Starts the SQL Server stand-in in the background on 127.0.0.1 (port 1433, or a number given
-# first) with the T-SQL files given, and waits until it answers. PostgreSQL is started if it is down.
+# first) with the T-SQL files given, and waits until it listens. PostgreSQL is started if it is down.
 set -e
 here=$(cd "$(dirname "$0")" && pwd)
-port=1433
-[[ "$1" =~ ^[0-9]+$ ]] && port=$1
 pg_lsclusters -h | grep -q online || pg_ctlcluster 15 main start
 user=$(id -un)
 su postgres -c "psql -tAc \"SELECT 1 FROM pg_roles WHERE rolname = '$user'\"" | grep -q 1 || su postgres -c "createuser -s $user"
@@ -13,7 +11,7 @@ built=$(dotnet build "$here/SqlServer.vbproj" -o "$here/bin/run" -v q -nologo 2>
 dotnet "$here/bin/run/SqlServer.dll" "$@" > "$here/bin/log" 2>&1 &
 echo $! > "$here/bin/pid"
 for i in $(seq 60); do
-    (echo > "/dev/tcp/127.0.0.1/$port") 2>/dev/null && exit 0
+    grep -q listening "$here/bin/log" && exit 0
     kill -0 "$(cat "$here/bin/pid")" 2>/dev/null || break
     sleep 1
 done
