@@ -341,7 +341,7 @@ Public Class Ventas
                 & "AND CODPRODUCTO = @codproducto"
                 cmd.CommandText = sql
                 cmd.Parameters.Clear()
-                cmd.Parameters.AddWithValue("@cantidad", Funcion.Cadenas.Reemplazar(detalles.Rows(a).Item("Cantidad"), ",", "."))
+                cmd.Parameters.AddWithValue("@cantidad", Funcion.Cadenas.Reemplazar(Funcion.Cadenas.Reemplazar(detalles.Rows(a).Item("Cantidad"), ".", ""), ",", "."))
                 cmd.Parameters.AddWithValue("@codproducto", detalles.Rows(a).Item("Codproducto"))
                 cmd.ExecuteNonQuery()
             Next
@@ -605,15 +605,15 @@ Public Class Ventas
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@codproducto", detalles.Rows(a2).Item("Codproducto"))
                 cmd.Parameters.AddWithValue("@codmoneda", detalles.Rows(a2).Item("codmoneda"))
-                cmd.Parameters.AddWithValue("@cantidad", Funcion.Cadenas.Reemplazar(detalles.Rows(a2).Item("Cantidad"), ",", "."))
-                cmd.Parameters.AddWithValue("@precioventabruto", Funcion.Cadenas.Reemplazar(detalles.Rows(a2).Item("Precioventabruto"), ",", "."))
-                cmd.Parameters.AddWithValue("@precioventaneto", Funcion.Cadenas.Reemplazar(detalles.Rows(a2).Item("Precioventaneto"), ",", "."))
-                cmd.Parameters.AddWithValue("@precioventalista", Funcion.Cadenas.Reemplazar(detalles.Rows(a2).Item("Precioventalista"), ",", "."))
-                cmd.Parameters.AddWithValue("@costopromedio", Funcion.Cadenas.Reemplazar(detalles.Rows(a2).Item("costopromedio"), ",", "."))
-                cmd.Parameters.AddWithValue("@ultimocosto", Funcion.Cadenas.Reemplazar(detalles.Rows(a2).Item("ultimocosto"), ",", "."))
-                cmd.Parameters.AddWithValue("@poriva", Funcion.Cadenas.Reemplazar(detalles.Rows(a2).Item("poriva"), ",", "."))
-                cmd.Parameters.AddWithValue("@pordesc", Funcion.Cadenas.Reemplazar(detalles.Rows(a2).Item("pordesc"), ",", "."))
-                cmd.Parameters.AddWithValue("@porcencomi", Funcion.Cadenas.Reemplazar(detalles.Rows(a2).Item("porcencomi"), ",", "."))
+                cmd.Parameters.AddWithValue("@cantidad", Funcion.Cadenas.Reemplazar(Funcion.Cadenas.Reemplazar(detalles.Rows(a2).Item("Cantidad"), ".", ""), ",", "."))
+                cmd.Parameters.AddWithValue("@precioventabruto", Funcion.Cadenas.Reemplazar(Funcion.Cadenas.Reemplazar(detalles.Rows(a2).Item("Precioventabruto"), ".", ""), ",", "."))
+                cmd.Parameters.AddWithValue("@precioventaneto", Funcion.Cadenas.Reemplazar(Funcion.Cadenas.Reemplazar(detalles.Rows(a2).Item("Precioventaneto"), ".", ""), ",", "."))
+                cmd.Parameters.AddWithValue("@precioventalista", Funcion.Cadenas.Reemplazar(Funcion.Cadenas.Reemplazar(detalles.Rows(a2).Item("Precioventalista"), ".", ""), ",", "."))
+                cmd.Parameters.AddWithValue("@costopromedio", Funcion.Cadenas.Reemplazar(Funcion.Cadenas.Reemplazar(detalles.Rows(a2).Item("costopromedio"), ".", ""), ",", "."))
+                cmd.Parameters.AddWithValue("@ultimocosto", Funcion.Cadenas.Reemplazar(Funcion.Cadenas.Reemplazar(detalles.Rows(a2).Item("ultimocosto"), ".", ""), ",", "."))
+                cmd.Parameters.AddWithValue("@poriva", Funcion.Cadenas.Reemplazar(Funcion.Cadenas.Reemplazar(detalles.Rows(a2).Item("poriva"), ".", ""), ",", "."))
+                cmd.Parameters.AddWithValue("@pordesc", Funcion.Cadenas.Reemplazar(Funcion.Cadenas.Reemplazar(detalles.Rows(a2).Item("pordesc"), ".", ""), ",", "."))
+                cmd.Parameters.AddWithValue("@porcencomi", Funcion.Cadenas.Reemplazar(Funcion.Cadenas.Reemplazar(detalles.Rows(a2).Item("porcencomi"), ".", ""), ",", "."))
                 cmd.ExecuteNonQuery()
             Next
 
@@ -666,7 +666,7 @@ Public Class Ventas
                     cmd.CommandText = sql
                     cmd.Parameters.Clear()
                     cmd.Parameters.AddWithValue("@codproducto", detalles.Rows(a3).Item("Codproducto"))
-                    cmd.Parameters.AddWithValue("@cantidad", Funcion.Cadenas.Reemplazar(detalles.Rows(a3).Item("Cantidad"), ",", "."))
+                    cmd.Parameters.AddWithValue("@cantidad", Funcion.Cadenas.Reemplazar(Funcion.Cadenas.Reemplazar(detalles.Rows(a3).Item("Cantidad"), ".", ""), ",", "."))
                     cmd.ExecuteNonQuery()
                 Next
             End If
@@ -735,8 +735,11 @@ Public Class Ventas
         sql = "select codventa from ventas V where V.codempresa = " & codigo_empresa & " and V.ESTADO <> 5 "
         da = New SqlDataAdapter(sql, cnn)
         ds = New DataSet
-        da.Fill(ds)
-        cnn.Close()
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+        End Try
         Return ds
     End Function
 
@@ -754,15 +757,18 @@ Public Class Ventas
         & "where(v.codventa = " & codigo_de_busqueda & " And v.codempresa = " & codigo_empresa & " And v.CODCLIENTE = c.CODCLIENTE) and v.codmoneda = m.codmoneda and v.codcomprobante = tc.codcomprobante and v.codsucursal = s.codsucursal and v.codvendedor = vd.codvendedor and V.ESTADO <> 5"
         da = New SqlDataAdapter(sql, cnn)
         ds = New DataSet
-        da.Fill(ds)
-        cnn.Close()
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+        End Try
         Return ds
     End Function
 
     ''' <summary>
     ''' Returns an open reader over the sale's lines joined to productos; a line whose product is
-    ''' missing from productos is left out. The caller owns the reader and must close it. The
-    ''' connection stays open after that, since the reader was not opened with CloseConnection.
+    ''' missing from productos is left out. The caller owns the reader and must close it, which
+    ''' closes the connection too.
     ''' </summary>
     Public Function drDetalle(ByVal codigo_venta As Long) As SqlDataReader
         ser = New BD.ABD
@@ -790,7 +796,7 @@ Public Class Ventas
 
         Try
             cmd = New SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             drDetalle = dr
             Exit Function
         Finally
@@ -876,15 +882,18 @@ Public Class Ventas
 
         da = New SqlDataAdapter(sql, cnn)
         ds = New DataSet
-        da.Fill(ds)
-        cnn.Close()
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+        End Try
         Return ds
     End Function
 
     ''' <summary>
     ''' Returns the company's sales settings as an open reader, with unset flags read as 0. An error
-    ''' while running the query is swallowed and Nothing is returned. The caller closes the reader;
-    ''' the connection stays open.
+    ''' while running the query is swallowed, the connection closed and Nothing returned. The caller
+    ''' closes the reader, and with it the connection.
     ''' </summary>
     Public Function BuscarConfiguracion(ByVal Codigo_Empresa As Long) As SqlDataReader
 
@@ -900,10 +909,11 @@ Public Class Ventas
 
         Try
             cmd = New SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             BuscarConfiguracion = dr
             Exit Function
         Catch
+            cnn.Close()
         Finally
         End Try
     End Function
@@ -919,7 +929,7 @@ Public Class Ventas
         sql = "select f.codventa, f.codnumerocuota as cuota, f.importecuota as importe, f.fechavcto as vencimiento from facturacobrar f where f.codventa = " & codigo_venta & " "
         Try
             cmd = New SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             drfaccob = dr
             Exit Function
         Finally
@@ -941,10 +951,11 @@ Public Class Ventas
         & "AND PS.CODSUCURSAL = " & codigo_sucursal & " "
         Try
             cmd = New SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Producto_Sucursal = dr
             Exit Function
         Catch
+            cnn.Close()
         Finally
         End Try
     End Function
@@ -973,6 +984,7 @@ Public Class Ventas
             Exit Function
         Catch
         Finally
+            cnn.Close()
         End Try
     End Function
 
@@ -993,8 +1005,11 @@ Public Class Ventas
         sql = "SELECT  " & campo_Cod & " , rtrim(" & campo_Num & ") as " & campo_Num & " , rtrim(" & campo_Des & ") as  " & campo_Des & "  FROM " & nombre_tabla & "  WHERE CODEMPRESA = " & valor_empresa & "  AND ORDEN = 1"
         da = New SqlDataAdapter(sql, cnn)
         ds = New DataSet
-        da.Fill(ds)
-        cnn.Close()
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+        End Try
         Return ds
     End Function
 

@@ -98,8 +98,9 @@ Public Class VentasTests
     Public Sub ModificarGivesBackTheStoredQuantitiesAndRewritesTheSale()
         Dim codigo = Vender(Detalles(1, "2"))
         Dim antes = Stock(1)
-        Assert.True(Modificar(codigo, "0", Detalles(1, "5", 3, "1")))
-        Assert.Equal(antes + 2 - 5, Stock(1))
+        Assert.True(Modificar(codigo, "0", Detalles(1, "1.234,5", 3, "1")))
+        Assert.Equal(antes + 2 - 1234.5D, Stock(1))
+        Assert.Equal(10000D, CDec(Valor("SELECT PRECIOVENTANETO FROM VENTASDETALLE WHERE CODVENTA = @p0 AND CODPRODUCTO = 3", codigo)))
         Assert.Equal(500D, CDec(Valor("SELECT NUMVENTA FROM VENTAS WHERE CODVENTA = @p0", codigo)))
         Assert.Equal(2L, Filas("VENTASDETALLE", codigo))
         Assert.Equal(1L, Filas("FACTURACOBRAR", codigo))
@@ -204,6 +205,18 @@ Public Class VentasTests
         Assert.Equal(10000D, CDec(lector("importe")))
         Assert.Equal(Today.AddMonths(1), CDate(lector("vencimiento")))
         lector.Close()
+    End Sub
+
+    <Fact>
+    Public Sub ClosingAReaderReleasesItsConnection()
+        Dim codigo = Vender(Detalles(1, "1"))
+        ' More readers than the connection pool's default 100 connections.
+        For vez = 1 To 101
+            ventas.drDetalle(codigo).Close()
+            ventas.drfaccob(codigo).Close()
+            ventas.Producto_Sucursal(3, 2).Close()
+            ventas.BuscarConfiguracion(1).Close()
+        Next
     End Sub
 
     <Fact>
