@@ -62,15 +62,16 @@ Public Class Ventas
         Dim cmd As SqlCommand = cnn.CreateCommand
         Dim a As Integer
         Dim cadena_valor As String
-        Dim nombre_valor As String
-        Dim impo_cobrar As String
-        Dim fecha_ingreso As String
-        Dim importe As String
-        Dim razon_social As String
-        Dim numero_factura As String
+        Dim ultimocosto As String
+        Dim poriva As String
+        Dim precioventalista As String
+        Dim costopromedio As String
+        Dim precioventaneto As String
+        Dim porcencomi As String
+        Dim cantidad As String
         Dim cadena As String
-        Dim importe_uno As String
-        Dim auxi_mod As String
+        Dim precioventabruto As String
+        Dim pordesc As String
 
         costo_promedio = 0
         'PARA SACAR EL CODIGO MAXIMO DEL COBRO.
@@ -146,33 +147,33 @@ Public Class Ventas
             ' "1234,50", then the comma becomes a point to give "1234.50". The dots must go first;
             ' doing the comma first would leave the new decimal point to be stripped.
             For a = 0 To detalles.Rows.Count - 1
-                numero_factura = detalles.Rows(a).Item("cantidad")
-                numero_factura = numero_factura.Replace(".", "")
-                numero_factura = numero_factura.Replace(",", ".")
-                importe_uno = detalles.Rows(a).Item("precioventabruto")
-                importe_uno = importe_uno.Replace(".", "")
-                importe_uno = importe_uno.Replace(",", ".")
-                importe = detalles.Rows(a).Item("precioventaneto")
-                importe = importe.Replace(".", "")
-                importe = importe.Replace(",", ".")
-                impo_cobrar = detalles.Rows(a).Item("precioventalista")
-                impo_cobrar = impo_cobrar.Replace(".", "")
-                impo_cobrar = impo_cobrar.Replace(",", ".")
-                fecha_ingreso = detalles.Rows(a).Item("costopromedio")
-                fecha_ingreso = fecha_ingreso.Replace(".", "")
-                fecha_ingreso = fecha_ingreso.Replace(",", ".")
-                cadena_valor = detalles.Rows(a).Item("ultimocosto")
-                cadena_valor = cadena_valor.Replace(".", "")
-                cadena_valor = cadena_valor.Replace(",", ".")
-                nombre_valor = detalles.Rows(a).Item("poriva")
-                nombre_valor = nombre_valor.Replace(".", "")
-                nombre_valor = nombre_valor.Replace(",", ".")
-                auxi_mod = detalles.Rows(a).Item("pordesc")
-                auxi_mod = auxi_mod.Replace(".", "")
-                auxi_mod = auxi_mod.Replace(",", ".")
-                razon_social = detalles.Rows(a).Item("porcencomi")
-                razon_social = razon_social.Replace(".", "")
-                razon_social = razon_social.Replace(",", ".")
+                cantidad = detalles.Rows(a).Item("cantidad")
+                cantidad = cantidad.Replace(".", "")
+                cantidad = cantidad.Replace(",", ".")
+                precioventabruto = detalles.Rows(a).Item("precioventabruto")
+                precioventabruto = precioventabruto.Replace(".", "")
+                precioventabruto = precioventabruto.Replace(",", ".")
+                precioventaneto = detalles.Rows(a).Item("precioventaneto")
+                precioventaneto = precioventaneto.Replace(".", "")
+                precioventaneto = precioventaneto.Replace(",", ".")
+                precioventalista = detalles.Rows(a).Item("precioventalista")
+                precioventalista = precioventalista.Replace(".", "")
+                precioventalista = precioventalista.Replace(",", ".")
+                costopromedio = detalles.Rows(a).Item("costopromedio")
+                costopromedio = costopromedio.Replace(".", "")
+                costopromedio = costopromedio.Replace(",", ".")
+                ultimocosto = detalles.Rows(a).Item("ultimocosto")
+                ultimocosto = ultimocosto.Replace(".", "")
+                ultimocosto = ultimocosto.Replace(",", ".")
+                poriva = detalles.Rows(a).Item("poriva")
+                poriva = poriva.Replace(".", "")
+                poriva = poriva.Replace(",", ".")
+                pordesc = detalles.Rows(a).Item("pordesc")
+                pordesc = pordesc.Replace(".", "")
+                pordesc = pordesc.Replace(",", ".")
+                porcencomi = detalles.Rows(a).Item("porcencomi")
+                porcencomi = porcencomi.Replace(".", "")
+                porcencomi = porcencomi.Replace(",", ".")
                 sql = ""
                 sql = "INSERT INTO VENTASDETALLE(CODPRODUCTO, CODVENTA, CODMONEDA, CANTIDADVENTA, PRECIOVENTABRUTO, PRECIOVENTANETO, PRECIOVENTALISTA, COSTOPROMEDIO, COSTOULTIMO, IVA, [DESC], PORCENCOMI) " _
                     & "VALUES (@codproducto, " _
@@ -193,15 +194,15 @@ Public Class Ventas
                 cmd.Parameters.AddWithValue("@codproducto", detalles.Rows(a).Item("Codproducto"))
                 ' The currency comes from each line in detalles, not from codigo_moneda.
                 cmd.Parameters.AddWithValue("@codmoneda", detalles.Rows(a).Item("codmoneda"))
-                cmd.Parameters.AddWithValue("@cantidad", numero_factura)
-                cmd.Parameters.AddWithValue("@precioventabruto", importe_uno)
-                cmd.Parameters.AddWithValue("@precioventaneto", importe)
-                cmd.Parameters.AddWithValue("@precioventalista", impo_cobrar)
-                cmd.Parameters.AddWithValue("@costopromedio", fecha_ingreso)
-                cmd.Parameters.AddWithValue("@ultimocosto", cadena_valor)
-                cmd.Parameters.AddWithValue("@poriva", nombre_valor)
-                cmd.Parameters.AddWithValue("@pordesc", auxi_mod)
-                cmd.Parameters.AddWithValue("@porcencomi", razon_social)
+                cmd.Parameters.AddWithValue("@cantidad", cantidad)
+                cmd.Parameters.AddWithValue("@precioventabruto", precioventabruto)
+                cmd.Parameters.AddWithValue("@precioventaneto", precioventaneto)
+                cmd.Parameters.AddWithValue("@precioventalista", precioventalista)
+                cmd.Parameters.AddWithValue("@costopromedio", costopromedio)
+                cmd.Parameters.AddWithValue("@ultimocosto", ultimocosto)
+                cmd.Parameters.AddWithValue("@poriva", poriva)
+                cmd.Parameters.AddWithValue("@pordesc", pordesc)
+                cmd.Parameters.AddWithValue("@porcencomi", porcencomi)
                 cmd.ExecuteNonQuery()
             Next
             'DESCUENTO DE STOCKS
@@ -234,9 +235,9 @@ Public Class Ventas
                 Finally
                     dr.Close()
                 End Try
-                numero_factura = detalles.Rows(a).Item("cantidad")
-                numero_factura = numero_factura.Replace(".", "")
-                numero_factura = numero_factura.Replace(",", ".")
+                cantidad = detalles.Rows(a).Item("cantidad")
+                cantidad = cantidad.Replace(".", "")
+                cantidad = cantidad.Replace(",", ".")
                 If resul = 0 Then
                     cadena = "-"
                     sql = ""
@@ -260,7 +261,7 @@ Public Class Ventas
                 cmd.CommandText = sql
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@codproducto", detalles.Rows(a).Item("Codproducto"))
-                cmd.Parameters.AddWithValue("@cantidad", numero_factura)
+                cmd.Parameters.AddWithValue("@cantidad", cantidad)
                 cmd.ExecuteNonQuery()
             Next
 
