@@ -57,7 +57,6 @@ Public Class Ventas
                              ByVal detcobranza As DataTable, _
                              ByVal modalidad As String, _
                              ByVal codigo_ip As String) As Long
-        cnn = New SqlConnection
         cnn = ser.Abrir
         Dim cmd As SqlCommand = cnn.CreateCommand
         Dim a As Integer
@@ -321,7 +320,6 @@ Public Class Ventas
     ''' error; nothing is shown or thrown.
     ''' </summary>
     Public Function eliminar(ByVal cod_venta As Long, ByVal codigo_sucursal As Long, ByVal detalles As DataTable, ByVal detcobranza As DataTable) As Boolean
-        cnn = New SqlConnection
         cnn = ser.Abrir
         Dim cmd As SqlCommand = cnn.CreateCommand
         Dim myTrans As SqlTransaction
@@ -392,7 +390,6 @@ Public Class Ventas
     ''' header and lines. Returns True on commit and False after any error.
     ''' </summary>
     Public Function anular(ByVal cod_venta As Long, ByVal codigo_sucursal As Long, ByVal detalles As DataTable, ByVal detcobranza As DataTable) As Boolean
-        cnn = New SqlConnection
         cnn = ser.Abrir
         Dim cmd As SqlCommand = cnn.CreateCommand
         Dim myTrans As SqlTransaction
@@ -483,7 +480,6 @@ Public Class Ventas
                               ByVal detalles As DataTable, _
                               ByVal detcobranza As DataTable, _
                               ByVal modalidad As String) As Boolean
-        cnn = New SqlConnection
         cnn = ser.Abrir
         Dim cmd As SqlCommand = cnn.CreateCommand
         Dim myTrans As SqlTransaction
@@ -729,9 +725,7 @@ Public Class Ventas
     ''' Returns the codes of the company's sales, leaving out rows with ESTADO 5.
     ''' </summary>
     Public Function DsRecorrerCodigo(ByVal codigo_empresa As Long) As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir
-        da = New SqlDataAdapter
         sql = ""
         sql = "select codventa from ventas V where V.codempresa = " & codigo_empresa & " and V.ESTADO <> 5 "
         da = New SqlDataAdapter(sql, cnn)
@@ -746,9 +740,7 @@ Public Class Ventas
 
 
     Public Function DsRecorrerDescripcion(ByVal codigo_de_busqueda As Long, ByVal codigo_empresa As Long) As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir
-        da = New SqlDataAdapter
         sql = ""
         ' These are inner joins, so a sale whose client, currency, branch, voucher type or seller
         ' row is missing returns no row at all. Text columns are right-trimmed, and nombrecliente
@@ -813,9 +805,7 @@ Public Class Ventas
     Public Function Productos_Datos(ByVal codigo_de_producto As Long, ByVal codigo_empresa As Long, _
                                     ByVal codigo_sucursal As Long, ByVal codigo_tipocli As Long, _
                                     ByVal codigo_moneda As Long) As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir
-        da = New SqlDataAdapter
         sql = ""
 
         ' PRECIOVENTA is the price for this branch, client type and currency under the priority
@@ -966,9 +956,7 @@ Public Class Ventas
     ''' priorities and currencies. A query error returns Nothing.
     ''' </summary>
     Public Function Producto_Precio(ByVal codigo_de_producto As Long, ByVal codigo_empresa As Long, ByVal codigo_sucursal As Long) As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir
-        da = New SqlDataAdapter
         sql = ""
         sql = "DECLARE @empre numeric(9), @sucu numeric(9) " _
         & "set @empre = " & codigo_empresa & " " _
@@ -999,9 +987,7 @@ Public Class Ventas
     Public Function OrdenPrioridad(ByVal campo_Cod As String, ByVal campo_Num As String, _
                                ByVal campo_Des As String, ByVal nombre_tabla As String, _
                                 ByVal valor_empresa As Long) As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir
-        da = New SqlDataAdapter
         sql = ""
         sql = "SELECT  " & campo_Cod & " , rtrim(" & campo_Num & ") as " & campo_Num & " , rtrim(" & campo_Des & ") as  " & campo_Des & "  FROM " & nombre_tabla & "  WHERE CODEMPRESA = " & valor_empresa & "  AND ORDEN = 1"
         da = New SqlDataAdapter(sql, cnn)
