@@ -25,7 +25,7 @@ Public Class Ventas
     ''' </summary>
     Dim formato As New System.Globalization.CultureInfo("es-PY", True)
     Dim fecha As Date
-    Dim b As Date
+    Dim ahora As Date
 
 
     ''' <summary>
@@ -83,8 +83,8 @@ Public Class Ventas
         ' FECGRA takes the local clock: CStr turns the parsed value into text in the current
         ' culture, and that text is embedded in the SQL. SQL Server must be able to read that date
         ' format.
-        b = Date.Parse(Microsoft.VisualBasic.Now, formato)
-        strFecha = CStr(b)
+        ahora = Date.Parse(Microsoft.VisualBasic.Now, formato)
+        strFecha = CStr(ahora)
         Dim myTrans As SqlTransaction
         ' Rollback below uses this same name, which undoes the whole transaction.
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "Comprobanteventas")
@@ -486,8 +486,8 @@ Public Class Ventas
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "Comprobanteventas")
         cmd.Connection = cnn
         cmd.Transaction = myTrans
-        b = Date.Parse(Microsoft.VisualBasic.Now, formato)
-        strFecha = CStr(b)
+        ahora = Date.Parse(Microsoft.VisualBasic.Now, formato)
+        strFecha = CStr(ahora)
 
 
         Try
