@@ -68,7 +68,6 @@ Public Class Ventas
         Dim precioventaneto As String
         Dim porcencomi As String
         Dim cantidad As String
-        Dim cadena As String
         Dim precioventabruto As String
         Dim pordesc As String
 
@@ -238,7 +237,6 @@ Public Class Ventas
                 cantidad = cantidad.Replace(".", "")
                 cantidad = cantidad.Replace(",", ".")
                 If resul = 0 Then
-                    cadena = "-"
                     sql = ""
                     ' A product new to the branch starts at minus the sold quantity. '-' is joined
                     ' to the text of @cantidad, so '-' + '3.5' gives '-3.5', which SQL Server
@@ -247,7 +245,7 @@ Public Class Ventas
                     sql = "INSERT INTO PRODUCTOSUCURSAL(CODPRODUCTO, CODSUCURSAL, CANTIDAD, FECGRA) " _
                        & "VALUES (@codproducto, " _
                        & "" & codigo_sucursal & "," _
-                       & "'" & cadena & "'+ " _
+                       & "'-'+ " _
                        & "@cantidad, " _
                        & "'" & strFecha & "')"
                 Else
@@ -619,7 +617,6 @@ Public Class Ventas
             If estado = "0" Then
                 Dim a3 As Integer
                 Dim res As Integer
-                Dim cadena As String
                 ' Runs only for estado "0". It uses the same existence check and negative-start
                 ' insert as insertar.
                 For a3 = 0 To detalles.Rows.Count - 1
@@ -645,12 +642,11 @@ Public Class Ventas
                         dr.Close()
                     End Try
                     If res = 0 Then
-                        cadena = "-"
                         sql = ""
                         sql = "INSERT INTO PRODUCTOSUCURSAL(CODPRODUCTO, CODSUCURSAL, CANTIDAD, FECGRA) " _
                            & "VALUES (@codproducto, " _
                            & "" & codigo_sucursal & "," _
-                           & "'" & cadena & "'+ " _
+                           & "'-'+ " _
                            & "@cantidad, " _
                            & "'" & strFecha & "')"
                     Else
